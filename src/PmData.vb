@@ -472,7 +472,7 @@ Module PmData
                             Case 7 ' Log Header
                                 If LocalData.LogHdr.Length > 0 Then
                                     SettingsBuffer = New Byte(LocalData.LogHdr.Length - 1) {}
-                                    System.Array.Copy(LocalData.LogHdr, SettingsBuffer, LocalData.LogHdr.Length - 1)
+                                    System.Array.Copy(LocalData.LogHdr, SettingsBuffer, LocalData.LogHdr.Length)
                                     CommsTxRecord(7, 0, SettingsBuffer)
                                 End If
                                 SendChanges = False

@@ -27,6 +27,38 @@ Public Class frmDatalog
         LogTable = Nothing
     End Sub
 
+    ''' <summary>
+    ''' Shows SampleData's log in the grid, its columns named after the loops.
+    ''' </summary>
+    Sub ShowLog()
+        LogView.DataSource = SampleData
+        LogView.DataMember = "Log"
+
+        ' Change columns
+        LogView.Columns("Time").Width = 150
+
+        LogView.Columns("Temp0").HeaderText = PmGlobals.GetStringByName("=RName") & " Temp"
+        LogView.Columns("Temp0").Width = 60
+        LogView.Columns("Output0").HeaderText = PmGlobals.GetStringByName("=RName") & " Output"
+        LogView.Columns("Output0").Width = 60
+
+        LogView.Columns("Temp1").HeaderText = PmGlobals.GetStringByName("=YName") & " Temp"
+        LogView.Columns("Temp1").Width = 60
+        LogView.Columns("Output1").HeaderText = PmGlobals.GetStringByName("=YName") & " Output"
+        LogView.Columns("Output1").Width = 60
+
+        LogView.Columns("Temp2").HeaderText = PmGlobals.GetStringByName("=BName") & " Temp"
+        LogView.Columns("Temp2").Width = 60
+        LogView.Columns("Output2").HeaderText = PmGlobals.GetStringByName("=BName") & " Output"
+        LogView.Columns("Output2").Width = 60
+
+        ' Firmware below 8192 has no third channel, so its columns are hidden.
+        If PmGlobals.LocalData.Version < 8192 Then
+            LogView.Columns("Temp2").Visible = False
+            LogView.Columns("Output2").Visible = False
+        End If
+    End Sub
+
     Sub UploadLog()
         Dim RxData() As Byte
         Dim LogRecord As Integer
@@ -154,32 +186,7 @@ Public Class frmDatalog
 
                 LogRecord += 1
             Next
-            LogView.DataSource = SampleData
-            LogView.DataMember = "Log"
-
-            ' Change columns
-            LogView.Columns("Time").Width = 150
-
-            LogView.Columns("Temp0").HeaderText = PmGlobals.GetStringByName("=RName") & " Temp"
-            LogView.Columns("Temp0").Width = 60
-            LogView.Columns("Output0").HeaderText = PmGlobals.GetStringByName("=RName") & " Output"
-            LogView.Columns("Output0").Width = 60
-
-            LogView.Columns("Temp1").HeaderText = PmGlobals.GetStringByName("=YName") & " Temp"
-            LogView.Columns("Temp1").Width = 60
-            LogView.Columns("Output1").HeaderText = PmGlobals.GetStringByName("=YName") & " Output"
-            LogView.Columns("Output1").Width = 60
-
-            LogView.Columns("Temp2").HeaderText = PmGlobals.GetStringByName("=BName") & " Temp"
-            LogView.Columns("Temp2").Width = 60
-            LogView.Columns("Output2").HeaderText = PmGlobals.GetStringByName("=BName") & " Output"
-            LogView.Columns("Output2").Width = 60
-
-            ' Firmware below 8192 has no third channel, so its columns are hidden.
-            If PmGlobals.LocalData.Version < 8192 Then
-                LogView.Columns("Temp2").Visible = False
-                LogView.Columns("Output2").Visible = False
-            End If
+            ShowLog()
         Else
             MsgBox("No samples available")
         End If
@@ -243,16 +250,16 @@ Public Class frmDatalog
                 LogTable = SampleData.Tables("Log")
                 For I = 0 To LogTable.Rows.Count - 1
                     ' Time is quoted because it holds a space. The numeric fields are left
-                    ' unquoted.
+                    ' unquoted, in the header's order of loops: Y, B from version 8192, then R.
                     SaveFile.Write("""" & LogTable.Rows(I)("Time") & """,")
-                    SaveFile.Write(LogTable.Rows(I)("Temp0") & ",")
-                    SaveFile.Write(LogTable.Rows(I)("Output0") & ",")
+                    SaveFile.Write(LogTable.Rows(I)("Temp1") & ",")
+                    SaveFile.Write(LogTable.Rows(I)("Output1") & ",")
                     If PmGlobals.LocalData.Version >= 8192 Then
-                        SaveFile.Write(LogTable.Rows(I)("Temp1") & ",")
-                        SaveFile.Write(LogTable.Rows(I)("Output1") & ",")
+                        SaveFile.Write(LogTable.Rows(I)("Temp2") & ",")
+                        SaveFile.Write(LogTable.Rows(I)("Output2") & ",")
                     End If
-                    SaveFile.Write(LogTable.Rows(I)("Temp2") & ",")
-                    SaveFile.Write(LogTable.Rows(I)("Output2"))
+                    SaveFile.Write(LogTable.Rows(I)("Temp0") & ",")
+                    SaveFile.Write(LogTable.Rows(I)("Output0"))
                     SaveFile.WriteLine()
                 Next
                 LogTable = Nothing
@@ -260,6 +267,27 @@ Public Class frmDatalog
             Else
                 ' Unknown writer
             End If
+        End If
+    End Sub
+
+    Private Sub SaveToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SaveToolStripMenuItem.Click
+        Dim SaveDialog As New SaveFileDialog
+
+        SaveDialog.Filter = "Prime Log Files (*.XML)|*.XML"
+        If SaveDialog.ShowDialog(Me) = Windows.Forms.DialogResult.OK Then
+            ' The schema goes with the log, so Load gets the columns' types back.
+            SampleData.WriteXml(SaveDialog.FileName, XmlWriteMode.WriteSchema)
+        End If
+    End Sub
+
+    Private Sub LoadToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles LoadToolStripMenuItem.Click
+        Dim OpenDialog As New OpenFileDialog
+
+        OpenDialog.Filter = "Prime Log Files (*.XML)|*.XML"
+        If OpenDialog.ShowDialog(Me) = Windows.Forms.DialogResult.OK Then
+            SampleData = New DataSet
+            SampleData.ReadXml(OpenDialog.FileName)
+            ShowLog()
         End If
     End Sub
 

@@ -60,13 +60,21 @@ Module Helpers
         Dim Socat As Process
 
         Sub New(ByVal State As String)
-            Socat = Process.Start("bash", String.Format("{0}/stubs/device.sh {1} {2}", Root, Link, State))
+            Dim Start As New ProcessStartInfo("bash", String.Format("{0}/stubs/device.sh {1} {2}", Root, Link, Path.Combine(Root, "stubs", State)))
+            Start.UseShellExecute = False
+            Start.RedirectStandardError = True
+            Socat = Process.Start(Start)
             Pump(Function() File.Exists(Link), 5)
         End Sub
 
         Sub Dispose() Implements IDisposable.Dispose
+            Try
+                CommsClose()
+            Catch
+            End Try
             Socat.Kill()
             Socat.WaitForExit()
+            File.Delete(Link)
         End Sub
     End Class
 
@@ -78,6 +86,7 @@ Module Helpers
         PrimeData = New PData
         LocalData = New PData
         UpdQueue.Clear()
+        UpdPause = False
         Dim Main As New frmMain
         Main.Show()
         Return Main

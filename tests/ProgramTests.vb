@@ -10,7 +10,7 @@ Public Class ProgramTests
         AddHandler Clock.Tick,
             Sub()
                 Clock.Stop()
-                Main = Application.OpenForms.OfType(Of frmMain).Single
+                Main = PmGlobals.MainForm
                 Status = Main.StatusText.Text
                 Main.ExitToolStripMenuItem.PerformClick()
             End Sub

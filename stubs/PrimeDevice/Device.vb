@@ -13,8 +13,9 @@
 '
 ' A frame is 42, then length, type, address low, address high, data and checksum; 42 and 27 are
 ' sent as 27, value + &H40, and all bytes after the 42 sum to 77 modulo 256. A frame with no data
-' asks, and the answer, computed from the memory, carries the same type. Areas 5 and 6 are answered
-' in blocks that end at the next multiple of 16, so the last block of an area is shorter than 16.
+' asks, and the answer, computed from the memory, carries the same type. Domains 3 to 7 are answered
+' from the address asked for, in blocks that end at the next multiple of 16, so the last block of an
+' area is shorter than 16.
 ' A frame with data is a write: it is stored in the memory, printed on standard error and not
 ' answered.
 Module Device
@@ -90,9 +91,7 @@ Module Device
                 Data.Add(0)
                 Data.Add(Areas("options")(0))
                 Answer(1, Areas("version")(0) * 256 + Areas("version")(1), Data)
-            Case 3, 4, 7
-                Answer(Domain, Address, Areas(AreaName(Domain)))
-            Case 5, 6
+            Case 3 To 7
                 Dim Area As List(Of Byte) = Areas(AreaName(Domain))
                 Dim Last As Integer = Math.Min(Area.Count, (Address \ 16 + 1) * 16)
                 Answer(Domain, Address, Area.Skip(Address).Take(Math.Max(Last - Address, 0)))

@@ -1,0 +1,138 @@
+' The jobs that talk to the device, against the stand-in on a pseudo-terminal.
+Public Class DeviceTests
+
+    <Fact>
+    Sub SearchFindsTheDeviceAndLeavesOutPortsWithNoDevice()
+        Using Prime As New Device("prime1.state")
+            Dim Quiet As String = Prime.Link & "-quiet"
+            Dim Silent As Process = Process.Start("socat", "PTY,link=" & Quiet & ",raw,echo=0 EXEC:""sleep 20""")
+            Pump(Function() File.Exists(Quiet), 5)
+            PmGlobals.Ports = New StringCollection From {"Auto", "/tmp/prime-test-none", Quiet, Prime.Link}
+            Dim Found As ArrayList = FindPrimes()
+            CommsClose()
+            Silent.Kill()
+            File.Delete(Quiet)
+            Assert.Equal({Prime.Link & ",12.05,Greenhouse"}, Found.Cast(Of String))
+        End Using
+    End Sub
+
+    <Fact>
+    Sub WorkerMergesTheDeviceMemoryAndQueuesUpdates()
+        Using Prime As New Device("prime1.state")
+            PrimeData = New PData
+            LocalData = New PData
+            UpdQueue.Clear()
+            CommsInit(Prime.Link)
+            Primes = New ArrayList From {Prime.Link & ",12.05,Greenhouse"}
+            UpdInit()
+            Dim Synced As Boolean = Pump(Function() PrimeData.LogHdr.Length = 4, 10)
+            UpdStop()
+            CommsClose()
+            Primes.Clear()
+            Assert.True(Synced)
+        End Using
+        Assert.Equal(&H1205, CInt(PrimeData.Version))
+        Assert.Equal("Greenhouse", LocalData.Name)
+        Assert.Equal({10, 30}, {LocalData.Hours, LocalData.Minutes})
+        Assert.Equal(40, PrimeData.Settings.Length)
+        Assert.Equal("Heater", Text.Encoding.ASCII.GetString(LocalData.Settings, 0, 6))
+        Assert.Equal(PrimeData.Settings, LocalData.Settings)
+        Assert.Equal(New Byte() {&H80, &H17, &H80, &H40, &H15, 0}, PrimeData.Readings)
+        Assert.Equal(New Byte() {3, 1, &H2C, 1}, LocalData.LogHdr)
+        Assert.Equal(New Byte() {1, 3, 4, 5, 6, 7}, UpdQueue.Cast(Of Byte).Distinct.OrderBy(Function(D) D))
+    End Sub
+
+    <Fact>
+    Sub EditsAreWrittenToTheDeviceAndComeBack()
+        Using Prime As New Device("prime1.state")
+            Dim Main As frmMain = StartSynced(Prime)
+            Main.SelectTab("R")
+            CurrentTab.Controls("RSetpoint").Text = "26.5"
+            ' Leaving the tab sends the edit at once; the other is sent when typing pauses.
+            Main.SelectTab("Log")
+            CurrentTab.Controls("LogPeriod").Text = "600"
+            Dim Back As Boolean = Pump(Function() GetValueString("RSetpoint") = "26.50 C" AndAlso GetValueString("LogPeriod") = "600")
+            Main.Close()
+            Assert.True(Back)
+        End Using
+    End Sub
+
+    ' Opens the data log on the stand-in playing State, as Data Logging does, and updates it once:
+    ' under Mono the grid takes the loops' headings only once the form is shown.
+    Function UploadRows(ByVal State As String, Optional ByVal Check As Action(Of frmDatalog) = Nothing) As DataRow()
+        Using Prime As New Device(State)
+            Dim Main As frmMain = StartSynced(Prime)
+            Main.btnDatalog.PerformClick()
+            Dim Log As frmDatalog = LogForm
+            Log.UpdateToolStripMenuItem.PerformClick()
+            Dim Heading As String = Log.LogView.Columns("Temp0").HeaderText
+            If Check IsNot Nothing Then Check(Log)
+            Dim Rows As DataRow() = CType(Log.LogView.DataSource, DataSet).Tables("Log").Select
+            Log.ExitToolStripMenuItem.PerformClick()
+            Main.Close()
+            Assert.Equal(GetStringByName("=RName") & " Temp", Heading)
+            Return Rows
+        End Using
+    End Function
+
+    Function Show(ByVal Rows As DataRow(), ByVal Loops As Integer) As String
+        Return String.Join("|", Rows.Select(Function(Row) CDate(Row("Time")).ToString("HH:mm") & String.Concat(Enumerable.Range(0, Loops).Select(
+            Function(J) Format(Row("Temp" & J), " 0.00") & Format(CDbl(Row("Output" & J)), " 0.0")))))
+    End Function
+
+    <Fact>
+    Sub DataLogUploadsTheRecordsInCAndF()
+        Dim Hidden As Boolean
+        Dim Rows As DataRow() = UploadRows("prime1.state", Sub(Log) Hidden = Not Log.LogView.Columns("Temp2").Visible)
+        Assert.True(Hidden)
+        Assert.Equal("09:55 22.00 100.0 20.50 0.0|10:00 22.75 75.3 21.00 0.0|10:05 23.50 50.2 21.25 0.0", Show(Rows, 2))
+        Rows = UploadRows("prime2.state", Sub(Log) Hidden = Not Log.LogView.Columns("Temp2").Visible)
+        Assert.False(Hidden)
+        Assert.Equal("08:00 75.20 100.0 72.50 25.1 68.00 0.0|08:10 75.65 50.2 72.95 12.5 68.90 50.2", Show(Rows, 3))
+    End Sub
+
+    <Fact>
+    Sub DataLogSaysSoWhenTheLogIsEmpty()
+        Dim State As String = Path.GetTempFileName
+        File.WriteAllText(State, File.ReadAllText(Path.Combine(Root, "stubs", "prime1.state")).Replace("loghdr = 03", "loghdr = 00"))
+        Dim Messages As List(Of String) = Nothing
+        Using Prime As New Device(State)
+            Dim Main As frmMain = StartSynced(Prime)
+            Messages = Answer(Sub() Main.btnDatalog.PerformClick())
+            LogForm.Close()
+            Main.Close()
+        End Using
+        Assert.Equal({"No samples available"}, Messages)
+    End Sub
+
+    <Fact>
+    Sub DataLogExportsCsvAndXml()
+        Dim Csv As String = Path.GetTempFileName & ".CSV"
+        Dim Xml As String = Path.GetTempFileName & ".XML"
+        UploadRows("prime1.state", Sub(Log)
+                                       Answer(Sub() Log.ExportToolStripMenuItem.PerformClick(), Csv)
+                                       Answer(Sub() Log.ExportToolStripMenuItem.PerformClick(), Xml)
+                                   End Sub)
+        Dim Lines As String() = File.ReadAllLines(Csv)
+        Assert.Equal("""Time"",""Vent Temp"",""Vent Output"",""Heater Temp"",""Heater Output""", Lines(0))
+        Assert.EndsWith(" 09:55:00"",20.5,0,22,100", Lines(1))
+        Dim Exported As New DataSet
+        Exported.ReadXml(Xml)
+        Assert.Equal(3, Exported.Tables("Log").Rows.Count)
+    End Sub
+
+    <Fact>
+    Sub DataLogSaveThenLoadShowsTheSameRows()
+        Dim Saved As String = Path.GetTempFileName & ".XML"
+        Dim Before As String = "", After As String = ""
+        UploadRows("prime1.state", Sub(Log)
+                                       Before = Show(CType(Log.LogView.DataSource, DataSet).Tables("Log").Select, 2)
+                                       Answer(Sub() Log.SaveToolStripMenuItem.PerformClick(), Saved)
+                                       Log.LogView.DataSource = Nothing
+                                       Answer(Sub() Log.LoadToolStripMenuItem.PerformClick(), Saved)
+                                       After = Show(CType(Log.LogView.DataSource, DataSet).Tables("Log").Select, 2)
+                                   End Sub)
+        Assert.Equal(Before, After)
+    End Sub
+
+End Class
