@@ -774,11 +774,11 @@ Module PmGlobals
                             SetValueUnsigned(Values(0)("Area"), Values(0)("Offset"), Values(0)("Size"), Values(0)("Mask"), Val(NewVal))
 
                         Case "signed"
-                            CVal = Val(NewVal)
+                            cout = Val(NewVal)
                             If Values(0)("Scale") <> 0 Then
-                                CVal *= Values(0)("Scale")
+                                cout *= Values(0)("Scale")
                             End If
-                            SetValueSigned(Values(0)("Area"), Values(0)("Offset"), Values(0)("Size"), Values(0)("Mask"), CVal)
+                            SetValueSigned(Values(0)("Area"), Values(0)("Offset"), Values(0)("Size"), Values(0)("Mask"), cout)
 
                         Case "select"
                             ' The match ignores case. No match writes nothing, and if several
