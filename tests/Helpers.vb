@@ -67,6 +67,7 @@ Module Helpers
             Pump(Function() File.Exists(Link), 5)
         End Sub
 
+        ' A test that failed may have left the port open on its worker.
         Sub Dispose() Implements IDisposable.Dispose
             Try
                 CommsClose()
@@ -79,10 +80,9 @@ Module Helpers
     End Class
 
     ' Starts the main form as the program does, with the port list set first so that no other
-    ' port is probed.
-    Function StartMain(ByVal ParamArray Ports As String()) As frmMain
-        My.Settings.Ports = New StringCollection
-        My.Settings.Ports.AddRange(Ports)
+    ' port is probed, and the device data of an earlier test cleared.
+    Function StartMain(ByVal Port As String) As frmMain
+        My.Settings.Ports = New StringCollection From {Port}
         PrimeData = New PData
         LocalData = New PData
         UpdQueue.Clear()
