@@ -23,7 +23,7 @@ Public Class LayoutTests
         End Using
     End Sub
 
-    ' The values of Prime1.XML with a device memory of zeros; Sync stands for the device taking
+    ' The values of Prime1.XML with a device memory of zeros; Round stands for the device taking
     ' the edits and the worker merging them back.
     Sub LoadLayout()
         ScreenData = New DataSet
