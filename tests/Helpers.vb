@@ -58,17 +58,22 @@ Module Helpers
         Implements IDisposable
         Public ReadOnly Link As String = "/tmp/prime-test-" & Guid.NewGuid.ToString("N").Substring(0, 8)
         Dim Socat As Process
+        Dim Ready As Boolean
 
+        ' Waits until the stand-in says its memory is loaded, so that the first search finds it.
         Sub New(ByVal State As String)
             Dim Start As New ProcessStartInfo("bash", String.Format("{0}/stubs/device.sh {1} {2}", Root, Link, Path.Combine(Root, "stubs", State)))
             Start.UseShellExecute = False
             Start.RedirectStandardError = True
             Socat = Process.Start(Start)
-            Pump(Function() File.Exists(Link), 5)
+            AddHandler Socat.ErrorDataReceived, Sub(Sender, E) If E.Data = "ready" Then Ready = True
+            Socat.BeginErrorReadLine()
+            Pump(Function() Ready AndAlso File.Exists(Link), 30)
         End Sub
 
-        ' A test that failed may have left the port open on its worker.
+        ' A test that failed may have left the worker polling the port, and the port open.
         Sub Dispose() Implements IDisposable.Dispose
+            UpdStop()
             Try
                 CommsClose()
             Catch

@@ -18,13 +18,18 @@
 ' area is shorter than 16.
 ' A frame with data is a write: it is stored in the memory, printed on standard error and not
 ' answered.
+' Frames are read and handled while answers wait to go out: a writer thread sends them, and an
+' answer that finds Backlog answers still waiting, because nobody reads the line, is dropped, as
+' on a serial line without handshake. "ready" on standard error says the memory is loaded.
 Module Device
 
     Dim Name As String = ""
     Dim Areas As New Dictionary(Of String, List(Of Byte))
     Dim Log As New List(Of Byte())
-    Dim Output As IO.Stream
+    Dim Output As IO.MemoryStream
     Dim Check As Integer
+    Const Backlog As Integer = 8
+    Dim Answers As New Collections.Concurrent.BlockingCollection(Of Byte())(Backlog)
 
     ' The memory's keys by domain: domains 5 and 6 are addressed, the others start at 0.
     Function AreaName(ByVal Domain As Integer) As String
@@ -71,6 +76,7 @@ Module Device
     End Sub
 
     Sub Answer(ByVal Domain As Integer, ByVal Address As Integer, ByVal Data As IEnumerable(Of Byte))
+        Output = New IO.MemoryStream
         Output.WriteByte(42)
         Check = 0
         Send(Data.Count)
@@ -81,7 +87,7 @@ Module Device
             Send(B)
         Next
         Send((77 - Check) And &HFF)
-        Output.Flush()
+        Answers.TryAdd(Output.ToArray)
     End Sub
 
     Sub Request(ByVal Domain As Integer, ByVal Address As Integer)
@@ -125,7 +131,17 @@ Module Device
     Function Main(ByVal Args As String()) As Integer
         Load(Args(0))
         Dim Input As IO.Stream = Console.OpenStandardInput
-        Output = Console.OpenStandardOutput
+        Dim Line As IO.Stream = Console.OpenStandardOutput
+        Dim Writer As New Threading.Thread(
+            Sub()
+                For Each Reply As Byte() In Answers.GetConsumingEnumerable
+                    Line.Write(Reply, 0, Reply.Length)
+                    Line.Flush()
+                Next
+            End Sub)
+        Writer.IsBackground = True
+        Writer.Start()
+        Console.Error.WriteLine("ready")
         Dim Frame As List(Of Byte) = Nothing
         Dim Escaped As Boolean = False
         Dim C As Integer = Input.ReadByte
