@@ -208,6 +208,12 @@ Public Class frmDatalog
 
     End Sub
 
+    Private Sub frmDatalog_Shown(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Shown
+        ' The grid builds its columns again when the form is shown, so the loops' names are set
+        ' again.
+        If SampleData IsNot Nothing Then ShowLog()
+    End Sub
+
     Private Sub UpdateToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles UpdateToolStripMenuItem.Click
         UploadLog()
     End Sub

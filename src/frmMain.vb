@@ -55,7 +55,10 @@ Public Class frmMain
         Current = DeviceList.SelectedIndex
         Address = Primes(Current).ToString.Split(",")(2)
         If Updating = False Then
+            ' The worker is held while the port changes, so that only one thread uses it.
+            PauseUpdates(True)
             CommsInit(Primes(Current).ToString.Split(",")(0))
+            PauseUpdates(False)
         End If
         ' Units with an address below 20 use Prime1.XML, and all others use Prime2.XML. A
         ' non-numeric address reads as 0.

@@ -57,16 +57,16 @@ Public Class DeviceTests
         End Using
     End Sub
 
-    ' Opens the data log on the stand-in playing State, as Data Logging does, and updates it once:
-    ' under Mono the grid takes the loops' headings only once the form is shown.
+    ' Opens the data log on the stand-in playing State, as Data Logging does, hands its first view
+    ' to Check, then updates it once and returns the rows.
     Function UploadRows(ByVal State As String, Optional ByVal Check As Action(Of frmDatalog) = Nothing) As DataRow()
         Using Prime As New Device(State)
             Dim Main As frmMain = StartSynced(Prime)
             Main.btnDatalog.PerformClick()
             Dim Log As frmDatalog = LogForm
-            Log.UpdateToolStripMenuItem.PerformClick()
             Dim Heading As String = Log.LogView.Columns("Temp0").HeaderText
             If Check IsNot Nothing Then Check(Log)
+            Log.UpdateToolStripMenuItem.PerformClick()
             Dim Rows As DataRow() = CType(Log.LogView.DataSource, DataSet).Tables("Log").Select
             Log.ExitToolStripMenuItem.PerformClick()
             Main.Close()
@@ -79,6 +79,24 @@ Public Class DeviceTests
         Return String.Join("|", Rows.Select(Function(Row) CDate(Row("Time")).ToString("HH:mm") & String.Concat(Enumerable.Range(0, Loops).Select(
             Function(J) Format(Row("Temp" & J), " 0.00") & Format(CDbl(Row("Output" & J)), " 0.0")))))
     End Function
+
+    <Fact>
+    Sub EachListedDeviceShowsItsOwnLayoutAndValues()
+        Using Prime1 As New Device("prime1.state"), Prime2 As New Device("prime2.state")
+            Dim Main As frmMain = StartMain(Prime1.Link, Prime2.Link)
+            Dim Listed As Boolean = Pump(Function() Main.DeviceList.Items.Count = 2)
+            Dim Names As String = String.Join(" ", Main.DeviceList.Items.Cast(Of String))
+            Main.DeviceList.SelectedIndex = 1
+            Dim Second As Boolean = Pump(Function() TabTitles(Main) = "Status Device Bench1 Bench2 Mist Log" AndAlso CurrentTab.Controls("RTemp").Text = "75.20 F")
+            Main.DeviceList.SelectedIndex = 0
+            Dim First As Boolean = Pump(Function() TabTitles(Main) = "Status Device Heater Vent Log" AndAlso CurrentTab.Controls("RTemp").Text = "23.50 C")
+            Main.Close()
+            Assert.True(Listed)
+            Assert.Equal("Greenhouse Nursery", Names)
+            Assert.True(Second, "second")
+            Assert.True(First, "first")
+        End Using
+    End Sub
 
     <Fact>
     Sub DataLogUploadsTheRecordsInCAndF()

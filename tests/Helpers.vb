@@ -86,8 +86,9 @@ Module Helpers
 
     ' Starts the main form as the program does, with the port list set first so that no other
     ' port is probed, and the device data of an earlier test cleared.
-    Function StartMain(ByVal Port As String) As frmMain
-        My.Settings.Ports = New StringCollection From {Port}
+    Function StartMain(ByVal ParamArray Ports As String()) As frmMain
+        My.Settings.Ports = New StringCollection
+        My.Settings.Ports.AddRange(Ports)
         PrimeData = New PData
         LocalData = New PData
         UpdQueue.Clear()
@@ -102,6 +103,11 @@ Module Helpers
         Dim Main As frmMain = StartMain(Device.Link)
         Assert.True(Pump(Function() Main.DeviceList.Items.Count > 0 AndAlso PrimeData.LogHdr IsNot Nothing AndAlso PrimeData.LogHdr.Length = 4 AndAlso UpdQueue.Count = 0))
         Return Main
+    End Function
+
+    ' The tab buttons' captions, as the main form shows them.
+    Function TabTitles(ByVal Main As frmMain) As String
+        Return String.Join(" ", Main.Controls.OfType(Of Button).Where(Function(B) B.Name.StartsWith("btnTab")).Select(Function(B) B.Text))
     End Function
 
     Function Worker() As Threading.Thread

@@ -7,8 +7,7 @@ Public Class LayoutTests
     Sub SelectingADeviceBuildsItsTabsAndTheSubPanelFollowsItsSelector(ByVal State As String, ByVal Titles As String, ByVal Temperature As String, ByVal Timer As Boolean)
         Using Prime As New Device(State)
             Dim Main As frmMain = StartSynced(Prime)
-            Dim Tabs As Func(Of String) = Function() String.Join(" ", Main.Controls.OfType(Of Button).Where(Function(B) B.Name.StartsWith("btnTab")).Select(Function(B) B.Text))
-            Dim Shown As Boolean = Pump(Function() Tabs() = Titles AndAlso CurrentTab.Controls("RTemp").Text = Temperature, 5)
+            Dim Shown As Boolean = Pump(Function() TabTitles(Main) = Titles AndAlso CurrentTab.Controls("RTemp").Text = Temperature, 5)
             Main.SelectTab("R")
             Dim Panel As Control = CurrentTab.Controls("RMode2Panel")
             Dim Visible As Boolean = Panel.Visible
@@ -16,7 +15,7 @@ Public Class LayoutTests
             CType(CurrentTab.Controls("RMode"), ComboBox).SelectedItem = If(Timer, "Auto", "Timer")
             Dim Followed As Boolean = Pump(Function() Panel.Visible = Not Timer)
             Main.Close()
-            Assert.True(Shown, Tabs())
+            Assert.True(Shown, TabTitles(Main))
             Assert.Equal(Timer, Visible)
             Assert.True(Followed)
             Assert.Equal({"ROn", "ROff"}, Fields)
