@@ -54,7 +54,7 @@ Module PmData
         Dim S As String
         Dim SmpIdx As Byte
         Dim SettingIdx As Byte
-        Dim ValueIdx As Byte
+        Dim ValueIdx As Integer
         Dim ValueIdxV As Byte
         Dim HdrIdx As Byte
         Dim SettingsBuffer() As Byte

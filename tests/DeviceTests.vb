@@ -42,6 +42,17 @@ Public Class DeviceTests
         Assert.Equal(New Byte() {1, 3, 4, 5, 6, 7}, UpdQueue.Cast(Of Byte).Distinct.OrderBy(Function(D) D))
     End Sub
 
+    ' A device asked for settings past its last, as after a switch from a larger one, answers an
+    ' empty block: that ends the domain as any block shorter than 16 does.
+    <Fact>
+    Sub AnEmptySettingsBlockEndsTheDomain()
+        Dim State As String = Path.GetTempFileName
+        File.WriteAllText(State, File.ReadAllText(Path.Combine(Root, "stubs", "prime1.state")).Replace("01 80 00 FD 00 07 1E 13", ""))
+        Using Prime As New Device(State)
+            StartSynced(Prime).Close()
+        End Using
+    End Sub
+
     <Fact>
     Sub EditsAreWrittenToTheDeviceAndComeBack()
         Using Prime As New Device("prime1.state")
