@@ -71,6 +71,9 @@ Module PmComms
             Catch ex As Exception
                 Throw ex
             End Try
+        Else
+            ' With no port open nothing can come, so it throws at once.
+            Throw New Exception("Port closed")
         End If
         Return Temp
     End Function
@@ -150,8 +153,8 @@ Module PmComms
             ' the checksum.
             Dim R As Byte() = New Byte(C + 3) {}
             ' The checksum starts from the length byte and adds every later byte; a record is
-            ' valid when the total is 77 modulo 256. Any timeout or mismatch returns an empty
-            ' array.
+            ' valid when the total is 77 modulo 256. Any timeout, closed port or mismatch returns
+            ' an empty array.
             Dim Check As Integer = C
             For x As Integer = 0 To C + 3
                 R(x) = CommsRxChar()

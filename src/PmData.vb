@@ -234,6 +234,11 @@ Module PmData
                                                 UpdAddr = 0
                                             End If
                                         Case 4
+                                            ' Day, month and year come in BCD, as the time does,
+                                            ' and are kept in decimal.
+                                            UpdRxBuffer(6) = Val(Format(UpdRxBuffer(6), "X"))
+                                            UpdRxBuffer(7) = Val(Format(UpdRxBuffer(7), "X"))
+                                            UpdRxBuffer(8) = Val(Format(UpdRxBuffer(8), "X"))
                                             If (PrimeData.DayOfWeek = LocalData.DayOfWeek OrElse LocalData.DayOfWeek = UpdRxBuffer(4)) Then
                                                 If PrimeData.DayOfWeek <> UpdRxBuffer(4) Then
                                                     PrimeData.DayOfWeek = UpdRxBuffer(4)

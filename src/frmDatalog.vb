@@ -76,7 +76,8 @@ Public Class frmDatalog
         ' Request command information
         PmComms.CommsTxRecord(7, 0, Nothing)
         RxData = PmComms.CommsRxRecord
-        Do Until RxData(0) = 7
+        ' With no port open there is nothing to ask, and the log is taken as empty.
+        Do Until (RxData.Length > 0 AndAlso RxData(0) = 7) OrElse Not PmComms.CommPortOpen
             RxData = PmComms.CommsRxRecord
             ' An empty reply means nothing came back, so the request is sent again.
             If RxData.Length = 0 Then
@@ -85,7 +86,7 @@ Public Class frmDatalog
             End If
         Loop
 
-        If RxData.Length >= 6 Then
+        If RxData.Length >= 7 Then
             SampleCount = RxData(3)
             SampleNo = RxData(4)
             SamplePeriod = RxData(6)
@@ -100,7 +101,7 @@ Public Class frmDatalog
             ' Starting day
             PmComms.CommsTxRecord(4, 0, Nothing)
             RxData = PmComms.CommsRxRecord
-            Do Until RxData(0) = 4
+            Do Until RxData.Length > 0 AndAlso RxData(0) = 4
                 RxData = PmComms.CommsRxRecord
                 If RxData.Length = 0 Then
                     PmComms.CommsTxRecord(4, 0, Nothing)
@@ -111,12 +112,12 @@ Public Class frmDatalog
 
             ' Create data table
             CreateLog()
-            ' Below 168 records the oldest record is taken as SampleNo, and reading wraps at
-            ' SampleCount. At 168 or more, reading starts at record 0.
+            ' The oldest record is SampleNo, the next one to be written, whether the log is
+            ' below 168 records or full, and reading wraps at SampleCount.
             If SampleCount < 168 Then
                 LogRecord = SampleNo
             Else
-                LogRecord = 0
+                LogRecord = SampleNo
             End If
             For I = 0 To SampleCount - 1
                 If LogRecord >= SampleCount Then
@@ -126,7 +127,7 @@ Public Class frmDatalog
                 RxData = PmComms.CommsRxRecord
                 ' A reply must match both the command and the record index, so late replies for
                 ' other records are skipped.
-                Do Until RxData(0) = 8 AndAlso RxData(1) = LogRecord
+                Do Until RxData.Length > 0 AndAlso RxData(0) = 8 AndAlso RxData(1) = LogRecord
                     RxData = PmComms.CommsRxRecord
                     If RxData.Length = 0 Then
                         PmComms.CommsTxRecord(8, LogRecord, Nothing)
@@ -147,11 +148,11 @@ Public Class frmDatalog
                     ' Find day
                     CurrentDay = (Temp >> 13) And 7
                     ' The day offset from the newest day is zero or negative. A later day is taken
-                    ' as before the wrap and moved back by 6, so LastDay 1 and CurrentDay 3 give
-                    ' -4.
+                    ' as before the wrap and moved back a week, so LastDay 1 and CurrentDay 3 give
+                    ' -5.
                     Ptr = CurrentDay - LastDay
                     If Ptr > 0 Then
-                        Ptr -= 6
+                        Ptr -= 7
                     End If
                     ' The date is counted back from today's clock, not from a date sent by the
                     ' device.
@@ -232,7 +233,8 @@ Public Class frmDatalog
         Dim LogTable As DataTable
 
         SaveDialog.Filter = "CSV Files (*.CSV)|*.CSV|XML Files(*.XML)|*.XML"
-        If SaveDialog.ShowDialog(Me) = Windows.Forms.DialogResult.OK Then
+        ' An upload that found no samples leaves no log to write.
+        If SampleData IsNot Nothing AndAlso SaveDialog.ShowDialog(Me) = Windows.Forms.DialogResult.OK Then
             ' The format comes from the file name suffix, in any letter case. Other names write
             ' nothing.
             If SaveDialog.FileName.ToUpper.EndsWith("XML") Then
@@ -280,7 +282,7 @@ Public Class frmDatalog
         Dim SaveDialog As New SaveFileDialog
 
         SaveDialog.Filter = "Prime Log Files (*.XML)|*.XML"
-        If SaveDialog.ShowDialog(Me) = Windows.Forms.DialogResult.OK Then
+        If SampleData IsNot Nothing AndAlso SaveDialog.ShowDialog(Me) = Windows.Forms.DialogResult.OK Then
             ' The schema goes with the log, so Load gets the columns' types back.
             SampleData.WriteXml(SaveDialog.FileName, XmlWriteMode.WriteSchema)
         End If

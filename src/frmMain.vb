@@ -398,15 +398,18 @@ Public Class frmMain
         ' file and an empty Tabs table, which fails at Rows(0).
         Try
             CurrentTab = Nothing
+            ' An edit still counting down is dropped with the old controls; else the new, empty
+            ' ones would be written to the device as edits.
+            ChangeTimer = 0
             Dim idx As Integer = 0
-            ' RemoveAt shifts the later controls down, so idx only advances when nothing was
-            ' removed. TabPanel is kept because it is the size and position template for the tab
-            ' panels.
+            ' Dispose removes a control from the form and shifts the later controls down, so idx
+            ' only advances when nothing was removed. TabPanel is kept because it is the size and
+            ' position template for the tab panels.
             Do While idx < Me.Controls.Count
                 If Me.Controls(idx).Name <> "TabPanel" AndAlso Me.Controls(idx).Name.StartsWith("Tab") Then
-                    Me.Controls.RemoveAt(idx)
+                    Me.Controls(idx).Dispose()
                 ElseIf Me.Controls(idx).Name.StartsWith("btnTab") Then
-                    Me.Controls.RemoveAt(idx)
+                    Me.Controls(idx).Dispose()
                 Else
                     idx += 1
                 End If
@@ -590,10 +593,10 @@ Public Class frmMain
                 vals = New IO.StreamReader(dlg.FileName)
                 While Not vals.EndOfStream
                     ln = vals.ReadLine.Trim
-                    ' Lines starting with an apostrophe are headings or Status values. Each other
-                    ' line is split at its first "=". A line with no "=" is reported and skipped,
-                    ' and loading continues.
-                    If ln(0) <> "'" Then
+                    ' Blank lines are skipped, and so are lines starting with an apostrophe, the
+                    ' headings and Status values. Each other line is split at its first "=". A line
+                    ' with no "=" is reported and skipped, and loading continues.
+                    If ln <> "" AndAlso ln(0) <> "'" Then
                         Try
                             nm = ln.Substring(0, ln.IndexOf("="))
                             vl = ln.Substring(ln.IndexOf("=") + 1)

@@ -34,6 +34,7 @@ Public Class DeviceTests
         Assert.Equal(&H1205, CInt(PrimeData.Version))
         Assert.Equal("Greenhouse", LocalData.Name)
         Assert.Equal({10, 30}, {LocalData.Hours, LocalData.Minutes})
+        Assert.Equal({16, 12, 26}, {LocalData.DayOfMonth, LocalData.Month, LocalData.Year})
         Assert.Equal(40, PrimeData.Settings.Length)
         Assert.Equal("Heater", Text.Encoding.ASCII.GetString(LocalData.Settings, 0, 6))
         Assert.Equal(PrimeData.Settings, LocalData.Settings)
@@ -69,14 +70,27 @@ Public Class DeviceTests
     End Sub
 
     ' Opens the data log on the stand-in playing State, as Data Logging does, hands its first view
-    ' to Check, then updates it once and returns the rows.
-    Function UploadRows(ByVal State As String, Optional ByVal Check As Action(Of frmDatalog) = Nothing) As DataRow()
+    ' to Check, then updates it once and returns the rows. A Silent device does not answer for a
+    ' while: the first upload's header request, then the update's first record request.
+    Function UploadRows(ByVal State As String, Optional ByVal Check As Action(Of frmDatalog) = Nothing, Optional ByVal Silent As Boolean = False) As DataRow()
         Using Prime As New Device(State)
             Dim Main As frmMain = StartSynced(Prime)
+            If Silent Then
+                HoldWorker()
+                Prime.Silence(1.5)
+            End If
             Main.btnDatalog.PerformClick()
             Dim Log As frmDatalog = LogForm
             Dim Heading As String = Log.LogView.Columns("Temp0").HeaderText
             If Check IsNot Nothing Then Check(Log)
+            If Silent Then
+                ' The answers to a header and a day request (9 and 11 bytes) wait on the line.
+                HoldWorker()
+                CommsTxRecord(7, 0)
+                CommsTxRecord(4, 0)
+                Pump(Function() CommsRxReady() >= 20)
+                Prime.Silence(1.5)
+            End If
             Log.UpdateToolStripMenuItem.PerformClick()
             Dim Rows As DataRow() = CType(Log.LogView.DataSource, DataSet).Tables("Log").Select
             Log.ExitToolStripMenuItem.PerformClick()
@@ -97,13 +111,21 @@ Public Class DeviceTests
             Dim Main As frmMain = StartMain(Prime1.Link, Prime2.Link)
             Dim Listed As Boolean = Pump(Function() Main.DeviceList.Items.Count = 2)
             Dim Names As String = String.Join(" ", Main.DeviceList.Items.Cast(Of String))
-            Main.DeviceList.SelectedIndex = 1
-            Dim Second As Boolean = Pump(Function() TabTitles(Main) = "Status Device Bench1 Bench2 Mist Log" AndAlso CurrentTab.Controls("RTemp").Text = "75.20 F")
+            ' An edit still counting down is not carried over to the other device's fields.
+            Main.SelectTab("R")
+            CurrentTab.Controls("RCal").Text = "1"
+            Dim Second As Boolean
+            Dim Messages As List(Of String) = Answer(
+                Sub()
+                    Main.DeviceList.SelectedIndex = 1
+                    Second = Pump(Function() TabTitles(Main) = "Status Device Bench1 Bench2 Mist Log" AndAlso CurrentTab.Controls("RTemp").Text = "75.20 F")
+                End Sub)
             Main.DeviceList.SelectedIndex = 0
             Dim First As Boolean = Pump(Function() TabTitles(Main) = "Status Device Heater Vent Log" AndAlso CurrentTab.Controls("RTemp").Text = "23.50 C")
             Main.Close()
             Assert.True(Listed)
             Assert.Equal("Greenhouse Nursery", Names)
+            Assert.Empty(Messages)
             Assert.True(Second, "second")
             Assert.True(First, "first")
         End Using
@@ -112,7 +134,7 @@ Public Class DeviceTests
     <Fact>
     Sub DataLogUploadsTheRecordsInCAndF()
         Dim Hidden As Boolean
-        Dim Rows As DataRow() = UploadRows("prime1.state", Sub(Log) Hidden = Not Log.LogView.Columns("Temp2").Visible)
+        Dim Rows As DataRow() = UploadRows("prime1.state", Sub(Log) Hidden = Not Log.LogView.Columns("Temp2").Visible, Silent:=True)
         Assert.True(Hidden)
         Assert.Equal("09:55 22.00 100.0 20.50 0.0|10:00 22.75 75.3 21.00 0.0|10:05 23.50 50.2 21.25 0.0", Show(Rows, 2))
         Rows = UploadRows("prime2.state", Sub(Log) Hidden = Not Log.LogView.Columns("Temp2").Visible)
@@ -120,6 +142,25 @@ Public Class DeviceTests
         Assert.Equal("08:00 75.20 100.0 72.50 25.1 68.00 0.0|08:10 75.65 50.2 72.95 12.5 68.90 50.2", Show(Rows, 3))
     End Sub
 
+    ' A full log of 168 records is read from its oldest, SampleNo (2 here), on, and a record from a
+    ' day of the week later than the device's today (3) is from before the week wrapped.
+    <Fact>
+    Sub DataLogReadsAFullLogOldestFirstAcrossTheWeek()
+        Dim State As String = Path.GetTempFileName
+        Dim Newest As DateTime = Today.AddHours(9.5)
+        Dim Times As DateTime() = Enumerable.Range(0, 168).Select(Function(K) Newest.AddMinutes(-30 * (167 - K))).ToArray
+        Dim Log As New List(Of String)
+        For Record As Integer = 0 To 167
+            Dim Sample As DateTime = Times((Record + 166) Mod 168)
+            Dim Word As Integer = ((3 + (Sample.Date - Today).Days + 7) Mod 7) << 13 Or Sample.Hour << 8 Or Sample.Minute
+            Log.Add(String.Format("log = {0:X2} {1:X2} 00 14 80 00 14 00 00 00 00", Word And 255, Word >> 8))
+        Next
+        File.WriteAllLines(State, File.ReadAllLines(Path.Combine(Root, "stubs", "prime1.state")).Where(Function(L) Not L.StartsWith("log =")).
+            Select(Function(L) L.Replace("loghdr = 03 01", "loghdr = A8 02")).Concat(Log))
+        Assert.Equal(Times, UploadRows(State).Select(Function(Row) CDate(Row("Time"))))
+    End Sub
+
+    ' An empty log, and no device at all, say so; an empty log is not exported or saved.
     <Fact>
     Sub DataLogSaysSoWhenTheLogIsEmpty()
         Dim State As String = Path.GetTempFileName
@@ -128,10 +169,16 @@ Public Class DeviceTests
         Using Prime As New Device(State)
             Dim Main As frmMain = StartSynced(Prime)
             Messages = Answer(Sub() Main.btnDatalog.PerformClick())
+            Answer(Sub() LogForm.ExportToolStripMenuItem.PerformClick(), Path.GetTempFileName & ".CSV")
+            Answer(Sub() LogForm.SaveToolStripMenuItem.PerformClick(), Path.GetTempFileName & ".XML")
             LogForm.Close()
             Main.Close()
         End Using
-        Assert.Equal({"No samples available"}, Messages)
+        Dim Alone As frmMain = StartMain("/tmp/prime-test-none")
+        Messages.AddRange(Answer(Sub() Alone.btnDatalog.PerformClick()))
+        LogForm.Close()
+        Alone.Close()
+        Assert.Equal({"No samples available", "No samples available"}, Messages)
     End Sub
 
     <Fact>

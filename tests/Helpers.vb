@@ -71,6 +71,12 @@ Module Helpers
             Pump(Function() Ready AndAlso File.Exists(Link), 30)
         End Sub
 
+        ' The stand-in stops answering for Seconds, as a device that is cut off for a while.
+        Sub Silence(ByVal Seconds As Double)
+            Process.Start("kill", "-STOP " & Socat.Id).WaitForExit()
+            Threading.Tasks.Task.Delay(TimeSpan.FromSeconds(Seconds)).ContinueWith(Sub(T) Process.Start("kill", "-CONT " & Socat.Id))
+        End Sub
+
         ' A test that failed may have left the worker polling the port, and the port open.
         Sub Dispose() Implements IDisposable.Dispose
             UpdStop()
@@ -104,6 +110,14 @@ Module Helpers
         Assert.True(Pump(Function() Main.DeviceList.Items.Count > 0 AndAlso PrimeData.LogHdr IsNot Nothing AndAlso PrimeData.LogHdr.Length = 4 AndAlso UpdQueue.Count = 0))
         Return Main
     End Function
+
+    ' Holds the worker and drops the answers it still had coming, so that only a test's own
+    ' requests are answered.
+    Sub HoldWorker()
+        PauseUpdates(True)
+        Threading.Thread.Sleep(200)
+        CommsPort.DiscardInBuffer()
+    End Sub
 
     ' The tab buttons' captions, as the main form shows them.
     Function TabTitles(ByVal Main As frmMain) As String
