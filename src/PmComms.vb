@@ -2,7 +2,7 @@ Imports System.IO.Ports
 Module PmComms
     Public WithEvents CommsPort As SerialPort
 
-    Sub D(ByVal Sender As Object, ByVal e As System.IO.Ports.SerialErrorReceivedEventArgs) Handles CommsPort.ErrorReceived
+    Sub CommsPort_ErrorReceived(ByVal Sender As Object, ByVal e As System.IO.Ports.SerialErrorReceivedEventArgs) Handles CommsPort.ErrorReceived
     End Sub
     Public Function CommPortOpen() As Boolean
         Try
@@ -16,12 +16,11 @@ Module PmComms
     End Function
     Public Sub CommsClose()
         If CommPortOpen() Then
-            Dim Tmp As Integer
             Dim Start As DateTime = Now
             ' Drains incoming bytes for one second before discarding and closing.
             While (Now - Start).TotalMilliseconds < 1000
                 If CommsPort.BytesToRead > 0 Then
-                    Tmp = CommsPort.ReadByte
+                    CommsPort.ReadByte()
                 End If
             End While
         End If
@@ -223,7 +222,7 @@ Module PmComms
         My.Settings.Ports = PmGlobals.Ports
     End Sub
     Function FindPrimes() As System.Collections.ArrayList
-        Dim X As System.Collections.ArrayList = New System.Collections.ArrayList
+        Dim Found As System.Collections.ArrayList = New System.Collections.ArrayList
         Dim Version As Single
         For Each Port As String In PmGlobals.Ports
             If Port <> "Auto" Then
@@ -233,7 +232,7 @@ Module PmComms
                     Version = ReadVersion()
                     If Version > 0 Then
                         ' A port that answers stays open until the next CommsInit closes it.
-                        X.Add(Port & "," & Format(Version, "00.00") & "," & ReadName)
+                        Found.Add(Port & "," & Format(Version, "00.00") & "," & ReadName)
                     Else
                         CommsClose()
                     End If
@@ -242,7 +241,7 @@ Module PmComms
                 End Try
             End If
         Next
-        Return X
+        Return Found
     End Function
 
 End Module
