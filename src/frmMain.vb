@@ -544,7 +544,7 @@ Public Class frmMain
     End Sub
 
     'Save current setpoints
-    Private Sub ToolStripMenuItem1_Click(sender As Object, e As EventArgs) Handles ToolStripMenuItem1.Click
+    Private Sub ToolStripMenuItem1_Click(sender As Object, e As EventArgs) Handles SaveToolStripMenuItem.Click
         Dim vals As New Dictionary(Of String, String)
         Dim dlg As SaveFileDialog
         Dim tb As DataTable
@@ -562,15 +562,15 @@ Public Class frmMain
         Dim tbl As String = ""
         If dlg.ShowDialog(Me) = Windows.Forms.DialogResult.OK Then
             Dim f As IO.StreamWriter
-            Dim ex As DataRow()
+            Dim rows As DataRow()
 
             f = New IO.StreamWriter(dlg.FileName)
             For Each x In vals
                 ' Quotes are doubled because the name goes into a DataTable filter expression. A
                 ' heading is written each time the tab differs from the previous name's tab.
-                ex = ScreenData.Tables("Values").Select("Name = '" & x.Key.Replace("'", "''") & "'")
-                If ex(0)("Tab") <> tbl Then
-                    tbl = ex(0)("Tab")
+                rows = ScreenData.Tables("Values").Select("Name = '" & x.Key.Replace("'", "''") & "'")
+                If rows(0)("Tab") <> tbl Then
+                    tbl = rows(0)("Tab")
                     f.WriteLine("'")
                     f.WriteLine("' *** " & tbl & " ***")
                     f.WriteLine("'")
@@ -583,7 +583,7 @@ Public Class frmMain
         End If
     End Sub
 
-    Private Sub ToolStripMenuItem2_Click(sender As Object, e As EventArgs) Handles ToolStripMenuItem2.Click
+    Private Sub ToolStripMenuItem2_Click(sender As Object, e As EventArgs) Handles LoadToolStripMenuItem.Click
         Dim dlg As New OpenFileDialog
         dlg.Filter = "Prime Values (*.PVZ)|*.PVZ"
         If dlg.ShowDialog(Me) = Windows.Forms.DialogResult.OK Then
@@ -620,7 +620,7 @@ Public Class frmMain
     End Sub
 
     Private Sub CommunicationsToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles CommunicationsToolStripMenuItem.Click
-        Dim ab As New frmComms
-        ab.ShowDialog(Me)
+        Dim comms As New frmComms
+        comms.ShowDialog(Me)
     End Sub
 End Class

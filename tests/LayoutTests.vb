@@ -115,11 +115,11 @@ Public Class LayoutTests
         Dim Saved As String = Path.GetTempFileName & ".PVZ"
         Using Prime As New Device("prime1.state")
             Dim Main As frmMain = StartSynced(Prime)
-            Answer(Sub() Main.ToolStripMenuItem1.PerformClick(), Saved)
+            Answer(Sub() Main.SaveToolStripMenuItem.PerformClick(), Saved)
             SetValueString("RSetpoint", "30")
             SetValueString("RCal", "-1")
             Dim Changed As Boolean = Pump(Function() GetValueString("RSetpoint") = "30.00 C" AndAlso GetValueString("RCal") = "-1.00")
-            Answer(Sub() Main.ToolStripMenuItem2.PerformClick(), Saved)
+            Answer(Sub() Main.LoadToolStripMenuItem.PerformClick(), Saved)
             Dim Restored As Boolean = Pump(Function() GetValueString("RSetpoint") = "25.00 C" AndAlso GetValueString("RCal") = "0.50")
             Main.Close()
             Assert.True(Changed, "changed")
