@@ -52,8 +52,8 @@ Module PmData
         Dim Cmd As UInt16
         Dim i As Integer
         Dim S As String
-        Dim SmpIdx As Byte
-        Dim SettingIdx As Byte
+        Dim Minutes As Byte
+        Dim Hours As Byte
         Dim ValueIdx As Integer
         Dim ValueIdxV As Byte
         Dim HdrIdx As Byte
@@ -198,8 +198,8 @@ Module PmData
                                         Case 3
                                             ' The device sends BCD. Formatting as hex and reading
                                             ' the digits as decimal turns 0x59 into 59.
-                                            SmpIdx = Val(Format(UpdRxBuffer(5), "X"))
-                                            SettingIdx = Val(Format(UpdRxBuffer(6), "X"))
+                                            Minutes = Val(Format(UpdRxBuffer(5), "X"))
+                                            Hours = Val(Format(UpdRxBuffer(6), "X"))
                                             ' This is the merge rule used for every field.
                                             ' PrimeData holds the last value seen from the device
                                             ' and LocalData the user's copy. The incoming value is
@@ -207,18 +207,18 @@ Module PmData
                                             ' field or already matches it. Otherwise the edit is
                                             ' kept and SendChanges makes the transmit branch write
                                             ' it.
-                                            If (PrimeData.Minutes = LocalData.Minutes OrElse LocalData.Minutes = SmpIdx) Then
-                                                If PrimeData.Minutes <> SmpIdx Then
-                                                    PrimeData.Minutes = SmpIdx
+                                            If (PrimeData.Minutes = LocalData.Minutes OrElse LocalData.Minutes = Minutes) Then
+                                                If PrimeData.Minutes <> Minutes Then
+                                                    PrimeData.Minutes = Minutes
                                                     LocalData.Minutes = PrimeData.Minutes
                                                     Changed = True
                                                 End If
                                             Else
                                                 SendChanges = True
                                             End If
-                                            If (PrimeData.Hours = LocalData.Hours OrElse LocalData.Hours = SettingIdx) Then
-                                                If PrimeData.Hours <> SettingIdx Then
-                                                    PrimeData.Hours = SettingIdx
+                                            If (PrimeData.Hours = LocalData.Hours OrElse LocalData.Hours = Hours) Then
+                                                If PrimeData.Hours <> Hours Then
+                                                    PrimeData.Hours = Hours
                                                     LocalData.Hours = PrimeData.Hours
                                                     Changed = True
                                                 End If

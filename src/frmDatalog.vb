@@ -64,7 +64,7 @@ Public Class frmDatalog
         Dim LogRecord As Integer
         Dim CurrentDay As Integer
         Dim LastDay As Integer
-        Dim Ptr As Integer
+        Dim DayOffset As Integer
         Dim Temp As Integer
         Dim Temp1 As Single
         Dim DayText As String
@@ -150,13 +150,13 @@ Public Class frmDatalog
                     ' The day offset from the newest day is zero or negative. A later day is taken
                     ' as before the wrap and moved back a week, so LastDay 1 and CurrentDay 3 give
                     ' -5.
-                    Ptr = CurrentDay - LastDay
-                    If Ptr > 0 Then
-                        Ptr -= 7
+                    DayOffset = CurrentDay - LastDay
+                    If DayOffset > 0 Then
+                        DayOffset -= 7
                     End If
                     ' The date is counted back from today's clock, not from a date sent by the
                     ' device.
-                    DayText = Format(Now.AddDays(Ptr), "Short Date")
+                    DayText = Format(Now.AddDays(DayOffset), "Short Date")
 
                     ' Add time
                     LogRow("Time") = DayText & " " & Format((Temp >> 8) And 31, "00") & ":" & Format(Temp And 63, "00")
