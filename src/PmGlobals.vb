@@ -427,19 +427,15 @@ Module PmGlobals
         Dim Values() As DataRow
         Dim Strings() As String
         Dim Ty As String
-        Dim TData As DataTable
-        Dim tC As String
         Dim T, Tout As Single
-        Dim I, Ival2 As Integer
-        Dim InF, IsU, OutF2 As Boolean
+        Dim Method, Mode, IVal As Integer
         Dim SVal As Single
         Dim CVal As Byte
         Dim OutVal As Byte
 
         ' Stays as the result when the type is unknown or no branch sets it.
         Result = "?value?"
-        TData = ScreenData.Tables("Values")
-        Values = TData.Select("Name = '" & ValName.Replace("'", "''") & "'")
+        Values = ScreenData.Tables("Values").Select("Name = '" & ValName.Replace("'", "''") & "'")
         If Values.Count() >= 1 Then
             Ty = Values(0)("Type").ToString()
         Else
@@ -454,8 +450,7 @@ Module PmGlobals
             ' Type has the form "Select(a,b,c)". Substring(7) drops "Select(" and the trailing ")"
             ' was cut above. Items are not trimmed, so a space after a comma becomes part of the
             ' item text.
-            tC = Ty.Substring(7)
-            Strings = tC.Split(",")
+            Strings = Ty.Substring(7).Split(",")
             Ty = "Select"
         End If
 
@@ -463,7 +458,6 @@ Module PmGlobals
 
             Select Case Ty.ToLower()
                 Case "temp"
-                    InF = 0
                     T = GetValueSigned(Values(0)("Area"), Values(0)("Offset"), Values(0)("Size"), Values(0)("Mask"))
                     ' Temperatures are signed fixed point in 1/256 °C. For example, raw 6400 is
                     ' 25.00 C, which shows as 77.00 F.
@@ -476,7 +470,6 @@ Module PmGlobals
                     End If
 
                 Case "tempdiff"
-                    IsU = 0
                     Tout = GetValueSigned(Values(0)("Area"), Values(0)("Offset"), Values(0)("Size"), Values(0)("Mask"))
                     Tout /= 256
                     If CurrentUnits() = 1 Then
@@ -489,19 +482,18 @@ Module PmGlobals
                     End If
 
                 Case "setpoint"
-                    OutF2 = 0
                     ' The first character of the name, plus "Mode" and "Method", names the
                     ' companion values. Those are read from LocalData. Mode 0 means an unsigned
                     ' on/off or percent value, and any other mode means a signed temperature.
-                    Ival2 = GetLocalValueByName(ValName.Substring(0, 1) & "Mode")
-                    If Ival2 = 0 Then
+                    Mode = GetLocalValueByName(ValName.Substring(0, 1) & "Mode")
+                    If Mode = 0 Then
                         SVal = GetValueUnsigned(Values(0)("Area"), Values(0)("Offset"), Values(0)("Size"), Values(0)("Mask"))
                     Else
                         SVal = GetValueSigned(Values(0)("Area"), Values(0)("Offset"), Values(0)("Size"), Values(0)("Mask"))
                     End If
-                    I = GetLocalValueByName(ValName.Substring(0, 1) & "Method")
-                    If Ival2 = 0 Then
-                        If I = 0 Then
+                    Method = GetLocalValueByName(ValName.Substring(0, 1) & "Method")
+                    If Mode = 0 Then
+                        If Method = 0 Then
                             If SVal = 0 Then
                                 Result = "OFF"
                             Else
@@ -536,9 +528,9 @@ Module PmGlobals
                     Result = GetValueStr(Values(0)("Area"), Values(0)("Offset"), Values(0)("Max"))
 
                 Case "unsigned"
-                    Ival2 = GetValueUnsigned(Values(0)("Area"), Values(0)("Offset"), Values(0)("Size"), Values(0)("Mask"))
+                    IVal = GetValueUnsigned(Values(0)("Area"), Values(0)("Offset"), Values(0)("Size"), Values(0)("Mask"))
                     Try
-                        Result = Format(Ival2, "")
+                        Result = Format(IVal, "")
                     Catch ex As Exception
                     End Try
 
@@ -582,7 +574,6 @@ Module PmGlobals
             MsgBox("Name not defined in XML - " & ValName)
         End If
 
-        TData = Nothing
         Return Result
 
     End Function
@@ -593,35 +584,32 @@ Module PmGlobals
         Dim Strings() As String
         Dim T As Single
         Dim Es As Exception
-        Dim I, Ival, Method As Integer
+        Dim I, Mode, Method As Integer
         Dim UVal As Single
         Dim Hrs, Min As Byte
         Dim cout As Single
         Dim CVal As Integer
         Dim OutVal As Integer
-        Dim TData As DataTable
-        Dim tC, ty2 As String
+        Dim Ty As String
 
         Try
             NewVal = NewVal.Trim()
-            TData = ScreenData.Tables("Values")
-            Values = TData.Select("Name = '" & ValName.Replace("'", "''") & "'")
+            Values = ScreenData.Tables("Values").Select("Name = '" & ValName.Replace("'", "''") & "'")
             If Values.Count() > 0 Then
-                tC = Values(0)("Type").ToString()
+                Ty = Values(0)("Type").ToString()
 
                 Strings = Nothing
-                If tC.StartsWith("Select") Then
-                    If tC.EndsWith(")") Then
-                        tC = tC.Substring(0, tC.Length() - 1)
+                If Ty.StartsWith("Select") Then
+                    If Ty.EndsWith(")") Then
+                        Ty = Ty.Substring(0, Ty.Length() - 1)
                     End If
-                    ty2 = tC.Substring(7)
-                    Strings = ty2.Split(",")
-                    tC = "Select"
+                    Strings = Ty.Substring(7).Split(",")
+                    Ty = "Select"
                 End If
 
                 If Values.Count() >= 1 Then
 
-                    Select Case tC.ToLower()
+                    Select Case Ty.ToLower()
                         Case "temp"
                             Try
                                 ' Val reads only the leading number, so a displayed string such as
@@ -662,10 +650,10 @@ Module PmGlobals
                             End Try
 
                         Case "setpoint"
-                            Ival = GetLocalValueByName(ValName.Substring(0, 1) & "Mode")
+                            Mode = GetLocalValueByName(ValName.Substring(0, 1) & "Mode")
                             Method = GetLocalValueByName(ValName.Substring(0, 1) & "Method")
                             Try
-                                If (Ival = 0) Then
+                                If (Mode = 0) Then
                                     If (Method = 0) Then
                                         ' OFF/ON
                                         If NewVal.ToUpper() = "OFF" Then
@@ -811,12 +799,11 @@ Module PmGlobals
                             End If
                             SetValueByte(Values(0)("Area"), Values(0)("Offset"), Values(0)("Mask"), OutVal)
                         Case Else
-                            MsgBox("SetValueString - Type ? - " + tC)
+                            MsgBox("SetValueString - Type ? - " + Ty)
                     End Select
 
                 End If
             End If
-            TData = Nothing
 
         Catch Es
             MsgBox("SetValueString - " & Es.Message())
