@@ -66,7 +66,7 @@ Public Class frmDatalog
         Dim LastDay As Integer
         Dim DayOffset As Integer
         Dim Temp As Integer
-        Dim Temp1 As Single
+        Dim Degrees As Single
         Dim DayText As String
         Dim LogRow As DataRow
 
@@ -114,11 +114,7 @@ Public Class frmDatalog
             CreateLog()
             ' The oldest record is SampleNo, the next one to be written, whether the log is
             ' below 168 records or full, and reading wraps at SampleCount.
-            If SampleCount < 168 Then
-                LogRecord = SampleNo
-            Else
-                LogRecord = SampleNo
-            End If
+            LogRecord = SampleNo
             For I = 0 To SampleCount - 1
                 If LogRecord >= SampleCount Then
                     LogRecord = 0
@@ -171,13 +167,13 @@ Public Class frmDatalog
                         If PmGlobals.CurrentUnits <> 0 Then
                             ' 0x1980 is 6528, so 25.5 C or 77.9 F. The "/" operator keeps the
                             ' fraction.
-                            Temp1 = Temp / 256
-                            Temp1 = Temp1 * 9 / 5 + 32 ' Convert to fahrenheit
+                            Degrees = Temp / 256
+                            Degrees = Degrees * 9 / 5 + 32 ' Convert to fahrenheit
                         Else
-                            Temp1 = Temp / 256
+                            Degrees = Temp / 256
                         End If
                         ' The value is rounded to two decimals before it is stored.
-                        LogRow("Temp" & Format(J, "")) = Format(Temp1, "0.00")
+                        LogRow("Temp" & Format(J, "")) = Format(Degrees, "0.00")
                         ' The output byte is scaled so that 0-255 maps to 0-100 percent, and 128
                         ' gives about 50.2.
                         LogRow("Output" & Format(J, "")) = (RxData(7 + (J * 3)) * 100) / 255
