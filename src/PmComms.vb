@@ -168,7 +168,7 @@ Module PmComms
         Return New Byte() {}
     End Function
     Public Function ReadVersion() As Single
-        CommsTxRecord(1, 0)
+        CommsTxRecord(DOMAIN_VERSION, 0)
         Dim R As Byte() = CommsRxRecord()
         If R.Length > 0 Then
             Dim S As String = ""
@@ -187,7 +187,7 @@ Module PmComms
     Public Function ReadName() As String
         ' This sends the same request as ReadVersion and takes the name from the same kind of
         ' reply.
-        CommsTxRecord(1, 0)
+        CommsTxRecord(DOMAIN_VERSION, 0)
         Dim R As Byte() = CommsRxRecord()
         If R.Length > 0 Then
             Dim S As String = ""

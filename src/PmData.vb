@@ -112,7 +112,7 @@ Module PmData
                                     ' this is the first array index of the block.
                                     Cmd += UpdRxBuffer(2)
                                     Select Case UpdRxBuffer(1)
-                                        Case 0
+                                        Case DOMAIN_STATUS
                                             Select Case Cmd
                                                 Case &H0 '  *0000 Comms Status
                                                 Case &H8000 ' *0001 Poll .. all saved settings
@@ -123,28 +123,28 @@ Module PmData
                                                     ' A domain-0 record with command 0x8004 moves from 5
                                                     ' to 6, or from 6 to 7, the same way a short final
                                                     ' block would.
-                                                    If UpdDomain = 5 Then
+                                                    If UpdDomain = DOMAIN_SETTINGS Then
                                                         If Changed Then
                                                             PostUpdate(UpdDomain)
                                                             Changed = False
                                                         End If
                                                         If Not SendChanges Then
-                                                            UpdDomain = 6
+                                                            UpdDomain = DOMAIN_READINGS
                                                             UpdAddr = 0
                                                         End If
-                                                    ElseIf UpdDomain = 6 Then
+                                                    ElseIf UpdDomain = DOMAIN_READINGS Then
                                                         If Changed Then
                                                             PostUpdate(UpdDomain)
                                                             Changed = False
                                                         End If
                                                         If Not SendChanges Then
-                                                            UpdDomain = 7
+                                                            UpdDomain = DOMAIN_LOGHDR
                                                             UpdAddr = 0
                                                         End If
                                                     End If
                                                 Case Else
                                             End Select
-                                        Case 1
+                                        Case DOMAIN_VERSION
                                             S = ""
                                             ' Changed is cleared here so that only fields from
                                             ' this record trigger a screen update.
@@ -183,7 +183,7 @@ Module PmData
                                                 SendChanges = True
                                             End If
                                             If Changed Then
-                                                PostUpdate(1)
+                                                PostUpdate(DOMAIN_VERSION)
                                                 Changed = False
                                             End If
                                             ' The domain only advances when nothing is waiting to
@@ -192,10 +192,10 @@ Module PmData
                                             ' merged back. The order is 1, 3, 4, 5, 6, 7, then
                                             ' back to 1.
                                             If Not SendChanges Then
-                                                UpdDomain = 3
+                                                UpdDomain = DOMAIN_TIME
                                                 UpdAddr = 0
                                             End If
-                                        Case 3
+                                        Case DOMAIN_TIME
                                             ' The device sends BCD. Formatting as hex and reading
                                             ' the digits as decimal turns 0x59 into 59.
                                             Minutes = Val(Format(UpdRxBuffer(5), "X"))
@@ -226,14 +226,14 @@ Module PmData
                                                 SendChanges = True
                                             End If
                                             If Changed Then
-                                                PostUpdate(3)
+                                                PostUpdate(DOMAIN_TIME)
                                                 Changed = False
                                             End If
                                             If Not SendChanges Then
-                                                UpdDomain = 4
+                                                UpdDomain = DOMAIN_DATE
                                                 UpdAddr = 0
                                             End If
-                                        Case 4
+                                        Case DOMAIN_DATE
                                             ' Day, month and year come in BCD, as the time does,
                                             ' and are kept in decimal.
                                             UpdRxBuffer(6) = Val(Format(UpdRxBuffer(6), "X"))
@@ -285,14 +285,14 @@ Module PmData
                                                 SendChanges = True
                                             End If
                                             If Changed Then
-                                                PostUpdate(4)
+                                                PostUpdate(DOMAIN_DATE)
                                                 Changed = False
                                             End If
                                             If Not SendChanges Then
-                                                UpdDomain = 5
+                                                UpdDomain = DOMAIN_SETTINGS
                                                 UpdAddr = 0
                                             End If
-                                        Case 5  ' Settings
+                                        Case DOMAIN_SETTINGS
                                             ' Both copies grow together so their indexes stay
                                             ' aligned, and they never shrink. For example, command
                                             ' 32 with 16 values makes the length at least 48.
@@ -326,14 +326,14 @@ Module PmData
                                                 End If
                                             Else
                                                 If Changed Then
-                                                    PostUpdate(5)
+                                                    PostUpdate(DOMAIN_SETTINGS)
                                                 End If
                                                 If Not SendChanges Then
-                                                    UpdDomain = 6
+                                                    UpdDomain = DOMAIN_READINGS
                                                     UpdAddr = 0
                                                 End If
                                             End If
-                                        Case 6 ' Readings
+                                        Case DOMAIN_READINGS
                                             If PrimeData.Readings.Length < Cmd + UpdRxBuffer(0) Then
                                                 System.Array.Resize(PrimeData.Readings, Cmd + UpdRxBuffer(0))
                                                 System.Array.Resize(LocalData.Readings, Cmd + UpdRxBuffer(0))
@@ -357,14 +357,14 @@ Module PmData
                                                 End If
                                             Else
                                                 If Changed Then   ' Update those changed fields on the screen
-                                                    PostUpdate(6)
+                                                    PostUpdate(DOMAIN_READINGS)
                                                 End If
                                                 If Not SendChanges Then   ' Count < 16, set up to get Log Headers
-                                                    UpdDomain = 7
+                                                    UpdDomain = DOMAIN_LOGHDR
                                                     UpdAddr = 0
                                                 End If
                                             End If
-                                        Case 7 ' Log Header
+                                        Case DOMAIN_LOGHDR
                                             If PrimeData.LogHdr.Length < Cmd + UpdRxBuffer(0) Then
                                                 System.Array.Resize(PrimeData.LogHdr, Cmd + UpdRxBuffer(0))
                                                 System.Array.Resize(LocalData.LogHdr, Cmd + UpdRxBuffer(0))
@@ -386,10 +386,10 @@ Module PmData
                                                 MsgBox("LogHdr ???")
                                             Else
                                                 If Changed Then   ' Update those changed fields on the screen
-                                                    PostUpdate(7)
+                                                    PostUpdate(DOMAIN_LOGHDR)
                                                 End If
                                                 If Not SendChanges Then  ' Count < 16, finished the Log Headers
-                                                    UpdDomain = 1
+                                                    UpdDomain = DOMAIN_VERSION
                                                     UpdAddr = 0
                                                 End If
                                             End If
@@ -411,7 +411,7 @@ Module PmData
                 ElseIf Primes.Count > 0 AndAlso ChangeTimer = 0 Then   ' Transmit here
                     If SendChanges Then   ' Update prime with any changes
                         Select Case UpdDomain
-                            Case 1
+                            Case DOMAIN_VERSION
                                 If LocalData.Name <> PrimeData.Name Then
                                     ' The array holds one byte more than the name's length, and
                                     ' that extra byte is the zero terminator written after the
@@ -421,17 +421,17 @@ Module PmData
                                         SettingsBuffer(j) = Asc(LocalData.Name(j))
                                     Next j
                                     SettingsBuffer(j) = 0
-                                    CommsTxRecord(1, 1, SettingsBuffer)
+                                    CommsTxRecord(DOMAIN_VERSION, 1, SettingsBuffer)
                                 End If
                                 If LocalData.Options <> PrimeData.Options Then
                                     SettingsBuffer = New Byte(0) {}
                                     SettingsBuffer(0) = LocalData.Options
-                                    CommsTxRecord(1, 2, SettingsBuffer)
+                                    CommsTxRecord(DOMAIN_VERSION, 2, SettingsBuffer)
                                 End If
                                 ' SendChanges is cleared once the write is queued. The next
                                 ' request reads the domain back and merges the result.
                                 SendChanges = False
-                            Case 3
+                            Case DOMAIN_TIME
                                 ' The layout matches the received domain-3 record: spare byte,
                                 ' minutes, then hours, with both times in BCD.
                                 SettingsBuffer = New Byte(2) {}
@@ -440,9 +440,9 @@ Module PmData
                                 ' "&H45", which reads back as 0x45.
                                 SettingsBuffer(1) = Val("&H" & Format(LocalData.Minutes))
                                 SettingsBuffer(2) = Val("&H" & Format(LocalData.Hours))
-                                CommsTxRecord(3, 0, SettingsBuffer)
+                                CommsTxRecord(DOMAIN_TIME, 0, SettingsBuffer)
                                 SendChanges = False
-                            Case 4
+                            Case DOMAIN_DATE
                                 ' Day of week and week are sent raw. Day, month and year are sent
                                 ' as BCD, matching what is received.
                                 SettingsBuffer = New Byte(4) {}
@@ -451,9 +451,9 @@ Module PmData
                                 SettingsBuffer(2) = Val("&H" & Format(LocalData.DayOfMonth))
                                 SettingsBuffer(3) = Val("&H" & Format(LocalData.Month))
                                 SettingsBuffer(4) = Val("&H" & Format(LocalData.Year))
-                                CommsTxRecord(4, 0, SettingsBuffer)
+                                CommsTxRecord(DOMAIN_DATE, 0, SettingsBuffer)
                                 SendChanges = False
-                            Case 5  ' Settings
+                            Case DOMAIN_SETTINGS
                                 NoParams = 0
                                 Try
                                     ' This counts consecutive edited values from UpdAddr, up to
@@ -470,15 +470,15 @@ Module PmData
                                     For SettingIdxV = 0 To NoParams - 1
                                         SettingsV(SettingIdxV) = LocalData.Settings(UpdAddr + SettingIdxV)
                                     Next SettingIdxV
-                                    CommsTxRecord(5, UpdAddr, SettingsV)
+                                    CommsTxRecord(DOMAIN_SETTINGS, UpdAddr, SettingsV)
                                 End If
                                 SendChanges = False
-                            Case 6  ' Readings
-                            Case 7 ' Log Header
+                            Case DOMAIN_READINGS
+                            Case DOMAIN_LOGHDR
                                 If LocalData.LogHdr.Length > 0 Then
                                     SettingsBuffer = New Byte(LocalData.LogHdr.Length - 1) {}
                                     System.Array.Copy(LocalData.LogHdr, SettingsBuffer, LocalData.LogHdr.Length)
-                                    CommsTxRecord(7, 0, SettingsBuffer)
+                                    CommsTxRecord(DOMAIN_LOGHDR, 0, SettingsBuffer)
                                 End If
                                 SendChanges = False
                         End Select
@@ -512,7 +512,7 @@ Module PmData
         PrimeData.Readings = New Byte() {0}
         PrimeData.Settings = New Byte() {0}
         PrimeData.LogHdr = New Byte() {0}
-        UpdDomain = 1
+        UpdDomain = DOMAIN_VERSION
         UpdAddr = 0
         UpdRun = True
         UpdThread = New Thread(AddressOf UpdThreadRoutine)

@@ -74,14 +74,14 @@ Public Class frmDatalog
         PmData.PauseUpdates(True)
 
         ' Request command information
-        PmComms.CommsTxRecord(7, 0, Nothing)
+        PmComms.CommsTxRecord(DOMAIN_LOGHDR, 0, Nothing)
         RxData = PmComms.CommsRxRecord
         ' With no port open there is nothing to ask, and the log is taken as empty.
-        Do Until (RxData.Length > 0 AndAlso RxData(0) = 7) OrElse Not PmComms.CommPortOpen
+        Do Until (RxData.Length > 0 AndAlso RxData(0) = DOMAIN_LOGHDR) OrElse Not PmComms.CommPortOpen
             RxData = PmComms.CommsRxRecord
             ' An empty reply means nothing came back, so the request is sent again.
             If RxData.Length = 0 Then
-                PmComms.CommsTxRecord(7, 0, Nothing)
+                PmComms.CommsTxRecord(DOMAIN_LOGHDR, 0, Nothing)
                 RxData = PmComms.CommsRxRecord
             End If
         Loop
@@ -99,12 +99,12 @@ Public Class frmDatalog
         If SampleCount > 0 Then
 
             ' Starting day
-            PmComms.CommsTxRecord(4, 0, Nothing)
+            PmComms.CommsTxRecord(DOMAIN_DATE, 0, Nothing)
             RxData = PmComms.CommsRxRecord
-            Do Until RxData.Length > 0 AndAlso RxData(0) = 4
+            Do Until RxData.Length > 0 AndAlso RxData(0) = DOMAIN_DATE
                 RxData = PmComms.CommsRxRecord
                 If RxData.Length = 0 Then
-                    PmComms.CommsTxRecord(4, 0, Nothing)
+                    PmComms.CommsTxRecord(DOMAIN_DATE, 0, Nothing)
                     RxData = PmComms.CommsRxRecord
                 End If
             Loop
@@ -119,14 +119,14 @@ Public Class frmDatalog
                 If LogRecord >= SampleCount Then
                     LogRecord = 0
                 End If
-                PmComms.CommsTxRecord(8, LogRecord, Nothing)
+                PmComms.CommsTxRecord(DOMAIN_LOGREC, LogRecord, Nothing)
                 RxData = PmComms.CommsRxRecord
                 ' A reply must match both the command and the record index, so late replies for
                 ' other records are skipped.
-                Do Until RxData.Length > 0 AndAlso RxData(0) = 8 AndAlso RxData(1) = LogRecord
+                Do Until RxData.Length > 0 AndAlso RxData(0) = DOMAIN_LOGREC AndAlso RxData(1) = LogRecord
                     RxData = PmComms.CommsRxRecord
                     If RxData.Length = 0 Then
-                        PmComms.CommsTxRecord(8, LogRecord, Nothing)
+                        PmComms.CommsTxRecord(DOMAIN_LOGREC, LogRecord, Nothing)
                         RxData = PmComms.CommsRxRecord
                     End If
                 Loop

@@ -83,7 +83,7 @@ Public Class frmMain
     Public Sub TextValueChanged(sender As Object, e As EventArgs)
         'If the change did not come from some other means, then remember and record it!
         If Not Updating Then
-            ChangeTimer = 25
+            ChangeTimer = CHANGE_TIME
         End If
         Updating = False
     End Sub
@@ -487,12 +487,12 @@ Public Class frmMain
                 If UpdQueue.Count > 0 Then
                     Dim upd As Byte = CByte(UpdQueue.Dequeue)
                     Select Case upd
-                        Case 1  'Prime Name
+                        Case DOMAIN_VERSION  'Prime Name
                             ChangeName(PrimeData.Name)
                             ChangesMade = 0
-                        Case 3  'Setpoint Temps (2)
-                        Case 5  'Timer (1)
-                        Case 6
+                        Case DOMAIN_TIME
+                        Case DOMAIN_SETTINGS
+                        Case DOMAIN_READINGS
                     End Select
                     UpdateTabNames()
                     UpdateTab(upd)
@@ -506,14 +506,14 @@ Public Class frmMain
     Private Sub udHours_ValueChanged(sender As Object, e As EventArgs)
         'If the change did not come from some other means, then remember and record it!
         If Not Updating Then
-            ChangeTimer = 25
+            ChangeTimer = CHANGE_TIME
         End If
         Updating = False
     End Sub
 
     Private Sub udMinutes_ValueChanged(sender As Object, e As EventArgs)
         If Not Updating Then
-            ChangeTimer = 25
+            ChangeTimer = CHANGE_TIME
         End If
         Updating = False
     End Sub
