@@ -1,4 +1,5 @@
-' The jobs that talk to the device, against the stand-in on a pseudo-terminal.
+' What talks to the device: search, values, the worker and the data log, against the stand-in on a
+' pseudo-terminal.
 Public Class DeviceTests
 
     <Fact>

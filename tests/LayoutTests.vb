@@ -1,4 +1,4 @@
-' The screen layouts Prime1.XML and Prime2.XML and the jobs on the tabs.
+' The screen layouts Prime1.XML and Prime2.XML, the tabs' fields and the .PVZ files.
 Public Class LayoutTests
 
     <Theory>
